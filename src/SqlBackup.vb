@@ -151,7 +151,7 @@ Public Class SqlBackup
         ' Closing brackets and quotes are doubled so names and paths cannot end the identifier or
         ' literal early. STATS = 1 makes the server send a progress message per percent, and those
         ' arrive through InfoMessage.
-        Dim strSql As String = "BACKUP DATABASE [" & strDatabase.Replace("]", "]]") & "] TO DISK = N'" & strFileName.Replace("'", "''") & "' WITH NOFORMAT, NOINIT, NAME = N'" & strBackupName.Replace("'", "''") & "p', SKIP, NOREWIND, NOUNLOAD, STATS = 1"
+        Dim strSql As String = "BACKUP DATABASE [" & strDatabase.Replace("]", "]]") & "] TO DISK = N'" & strFileName.Replace("'", "''") & "' WITH NOFORMAT, NOINIT, NAME = N'" & strBackupName.Replace("'", "''") & "', SKIP, NOREWIND, NOUNLOAD, STATS = 1"
         Using scCmd As New SqlCommand(strSql, m_scConnection)
             ' The timeout is in seconds: 60 * 60 = 3600, one hour, instead of the 30-second
             ' default.
@@ -174,7 +174,7 @@ Public Class SqlBackup
             Call scCmd.ExecuteScalar()
         End Using
 
-        strSql = "RESTORE DATABASE [" & strDatabase.Replace("]", "]]") & "] FROM  DISK = N'" & strFileName.Replace("'", "''") & "' WITH FILE = 4, NOUNLOAD, STATS = 1"
+        strSql = "RESTORE DATABASE [" & strDatabase.Replace("]", "]]") & "] FROM  DISK = N'" & strFileName.Replace("'", "''") & "' WITH FILE = 1, NOUNLOAD, STATS = 1"
         Using scCmd As New SqlCommand(strSql, m_scConnection)
             scCmd.CommandTimeout = 60 * 60
             Call scCmd.ExecuteScalar()

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Data.SqlClient
 Imports System.IO
-Imports Existco.DatabaseUpgrade
+Imports Valtatia.DatabaseUpgrade
 
 ''' <summary>
 ''' Hosts who drop this control onto a form get StatusUpdated as the event wired by a double-click.

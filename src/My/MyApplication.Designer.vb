@@ -13,7 +13,6 @@ Namespace My
             Me.EnableVisualStyles = true
             Me.SaveMySettingsOnExit = true
             Me.ShutDownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
-            Me.UseCompatibleTextRendering = false
         End Sub
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()> _
