@@ -323,11 +323,11 @@ DROP TABLE #filetmpfin;"
 
 #Region " Event Handlers "
     Private Sub m_scConnection_InfoMessage(sender As Object, e As SqlInfoMessageEventArgs) Handles m_scConnection.InfoMessage
-        If Not String.IsNullOrEmpty(e.Message) Then
-            ' Every non-empty server message is passed on, including the STATS lines. The
-            ' percentage is always 0, so the progress figure exists only in the message text.
-            RaiseEvent BackupProgress(Me, New BackupProgressEventArgs(e.Message, 0))
-        End If
+        ' Every server message is passed on by itself, including the STATS lines. The
+        ' percentage is always 0, so the progress figure exists only in the message text.
+        For Each scError As SqlError In e.Errors
+            RaiseEvent BackupProgress(Me, New BackupProgressEventArgs(scError.Message, 0))
+        Next
     End Sub
 #End Region
 

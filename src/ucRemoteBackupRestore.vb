@@ -318,7 +318,7 @@ Public Class ucRemoteBackupRestore
     ''' </summary>
     Private Sub m_bwWorker_RunWorkerCompleted(sender As System.Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles m_bwWorker.RunWorkerCompleted
         ' Get parameters and re-enable buttons
-        Dim params As TaskParams = TryCast(e.Result, TaskParams)
+        Dim params As TaskParams = If(e.Error Is Nothing, TryCast(e.Result, TaskParams), Nothing)
         ' The buttons and browser are re-enabled whether the task succeeded or failed.
         butBackup.Enabled = True
         butRestore.Enabled = True

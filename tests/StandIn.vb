@@ -22,6 +22,7 @@ Public Class StandIn
         For i As Integer = 1 To 100
             Try
                 Using tc As New TcpClient("127.0.0.1", Port)
+                    If m_prcServer.HasExited Then Exit For
                     Return
                 End Using
             Catch ex As SocketException
