@@ -96,7 +96,7 @@ Namespace Global.Valtatia.DatabaseUpgrade
                     If Not cWanted.FieldType.Equals(cLive.FieldType, StringComparison.OrdinalIgnoreCase) OrElse
                         Not Nullable.Equals(cWanted.FieldTypeParam1, cLive.FieldTypeParam1) OrElse
                         Not Nullable.Equals(cWanted.FieldTypeParam2, cLive.FieldTypeParam2) OrElse
-                        cWanted.IsNullable <> cLive.IsNullable Then
+                        (cWanted.IsNullable AndAlso Not cLive.IsNullable) Then
                         lstScripts.Add(GenerateAlterColumn(tLive.TableName, cWanted))
                         lstLogs.Add("Changed column " & strName & " from " & cLive.ToString & " to " & cWanted.ToString)
                     End If

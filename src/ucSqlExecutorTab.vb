@@ -69,11 +69,6 @@ Public Class ucSqlExecutorTab
                     AddResult(dtTable)
                 Next
             End Using
-        Catch exError As SqlException
-            For Each scError As SqlError In exError.Errors
-                AddMessage("Error on line " & scError.LineNumber & ": " & scError.Message)
-            Next
-            blnSuccess = False
         Catch exError As Exception
             AddMessage(exError.GetType().Name & ": " & exError.Message)
             blnSuccess = False

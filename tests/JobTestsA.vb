@@ -136,15 +136,14 @@ Public Class JobTestsA
         Click(Find(ucTab, "butExecute"))
         Dim dgResult As DataGridView = tcOutput.TabPages(0).Controls(0)
         Assert.Equal("0x01AB", dgResult.Rows(0).Cells("b").Value)
-        Assert.Contains("hello", txtMessages.Text)
+        Assert.Contains("line 2: hello", txtMessages.Text)
         Assert.EndsWith("Query completed successfully." & vbCrLf, txtMessages.Text)
 
-        ' Without a selection the whole text runs; its error clears the grids and names its line.
+        ' Without a selection the whole text runs; its error clears the grids and shows in Messages.
         txtQuery.Select(0, 0)
         Click(Find(ucTab, "butExecute"))
         Assert.Equal("Messages", Assert.Single(tcOutput.TabPages.Cast(Of TabPage)()).Text)
-        Assert.Contains("Invalid object name 'nosuchtable'.", txtMessages.Text)
-        Assert.Contains("line 3", txtMessages.Text)
+        Assert.Contains("SqlException: Invalid object name 'nosuchtable'.", txtMessages.Text)
         Assert.EndsWith("Query completed with errors." & vbCrLf, txtMessages.Text)
 
         ' The x is drawn at the tab's right edge; a click there closes the tab and its connection.

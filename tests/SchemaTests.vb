@@ -49,6 +49,15 @@ Public Class SchemaTests
     End Sub
 
     <Fact>
+    Public Sub NotNullWantedOverNullableLiveIsNotAltered()
+        Dim dWanted As Database = Db("A", Col("Id", "int"), Col("Name", "nvarchar", 80))
+        dWanted.Tables(0).Columns(1).IsNullable = False
+        Dim lstLogs As New List(Of String)
+        Assert.Empty(Schema.GenerateUpgradeScripts(Db("A", Col("Id", "int"), Col("Name", "nvarchar", 80)), dWanted, lstLogs))
+        Assert.Empty(lstLogs)
+    End Sub
+
+    <Fact>
     Public Sub ChangedDefaultIsDroppedAndAdded()
         Assert.Equal({"ALTER TABLE [A] DROP CONSTRAINT [DF_Flag]", "ALTER TABLE [A] ADD DEFAULT (((1))) FOR [Flag]"},
                      Upgrade(Db("A", Col("Id", "int"), Col("Flag", "bit", , "((0))")), Db("A", Col("Id", "int"), Col("Flag", "bit", , "((1))"))))

@@ -234,7 +234,7 @@ Partial Public Class Engine
                 Dim stValue As Stmt = ToStmt("SELECT " & s.Text.Substring(s.Sig(0).Text.Length))
                 stValue.Line = s.Line
                 Dim srValue As StatementResult = Query(se, stState, stValue, lstParams)
-                srResult = New StatementResult With {.Info = If(srValue.Rows.Count = 0, "", Convert.ToString(srValue.Rows(0)(0), s_ciInvariant))}
+                srResult = New StatementResult With {.Info = If(srValue.Rows.Count = 0, "", Convert.ToString(srValue.Rows(0)(0), s_ciInvariant)), .LineNumber = s.Line}
             Case "BEGIN"
                 If Not strSecond.StartsWith("TRAN") Then Throw s.SyntaxError(1)
                 BeginTransaction(se)

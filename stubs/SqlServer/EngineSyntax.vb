@@ -101,7 +101,7 @@ Partial Public Class Engine
             Return strName
         End Function
 
-        ''' <summary>Reads one operand: a parenthesised group, a signed number or a single token; returns its text.</summary>
+        ''' <summary>Reads one operand: a parenthesised group, a signed number, a function call or a single token; returns its text.</summary>
         Public Function ReadExpression(ByRef i As Integer) As String
             Dim sbText As New Text.StringBuilder
             Dim intDepth As Integer = 0
@@ -111,7 +111,7 @@ Partial Public Class Engine
                 If Sym(i, ")") Then intDepth -= 1
                 sbText.Append(Sig(i).Text)
                 i += 1
-            Loop While intDepth > 0 OrElse ((Sym(i - 1, "-") OrElse Sym(i - 1, "+")) AndAlso sbText.Length = 1)
+            Loop While intDepth > 0 OrElse ((Sym(i - 1, "-") OrElse Sym(i - 1, "+")) AndAlso sbText.Length = 1) OrElse (Sig(i - 1).Kind = TokKind.Word AndAlso Sym(i, "("))
             Return sbText.ToString()
         End Function
     End Class
