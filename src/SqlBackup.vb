@@ -175,15 +175,18 @@ Public Class SqlBackup
         End Using
 
         strSql = "RESTORE DATABASE [" & strDatabase.Replace("]", "]]") & "] FROM  DISK = N'" & strFileName.Replace("'", "''") & "' WITH FILE = 1, NOUNLOAD, STATS = 1"
-        Using scCmd As New SqlCommand(strSql, m_scConnection)
-            scCmd.CommandTimeout = 60 * 60
-            Call scCmd.ExecuteScalar()
-        End Using
-
-        strSql = "ALTER DATABASE [" & strDatabase.Replace("]", "]]") & "] SET MULTI_USER;"
-        Using scCmd As New SqlCommand(strSql, m_scConnection)
-            Call scCmd.ExecuteScalar()
-        End Using
+        Try
+            Using scCmd As New SqlCommand(strSql, m_scConnection)
+                scCmd.CommandTimeout = 60 * 60
+                Call scCmd.ExecuteScalar()
+            End Using
+        Finally
+            ' Others are let back in whether or not the restore succeeded.
+            strSql = "ALTER DATABASE [" & strDatabase.Replace("]", "]]") & "] SET MULTI_USER;"
+            Using scCmd As New SqlCommand(strSql, m_scConnection)
+                Call scCmd.ExecuteScalar()
+            End Using
+        End Try
     End Sub
 
     Public Function GetDrives() As List(Of SqlDrive)
@@ -296,7 +299,7 @@ DROP TABLE #filetmpfin;"
     End Function
 
     Public Sub CopyRemoteFile(strRemotePath As String, strLocalPath As String)
-        Dim strSql1 As String = strRemotePath.Replace("'", "''").Replace("\", "\\")
+        Dim strSql1 As String = strRemotePath.Replace("'", "''")
         ' SINGLE_BLOB returns the whole server-side file as one row with one varbinary(max)
         ' column. The server process, not this machine, must be able to read the path.
         Dim strSql As String = "SELECT CAST(b AS VARBINARY(MAX)) FROM OPENROWSET(BULK N'" & strSql1 & "', SINGLE_BLOB) a(b)"

@@ -175,7 +175,7 @@ Public Class SqlBinaryWriter
             Case "bit"
             Return ReadBoolean()
             Case "char"
-            Return ReadChar()
+            Return ReadString()
             Case "date"
             Return ReadDate()
             Case "datetime"
@@ -183,11 +183,11 @@ Public Class SqlBinaryWriter
             Case "datetime2"
             Return ReadDateTime()
             Case "datetimeoffset"
-            Return ReadTime()
+            Return New DateTimeOffset(ReadDateTime(), ReadTime())
             Case "decimal"
             Return ReadDecimal()
             Case "float"
-            Return ReadSingle()
+            Return ReadDouble()
             Case "image"
             Return ReadBlob()
             Case "int"
@@ -195,7 +195,7 @@ Public Class SqlBinaryWriter
             Case "money"
             Return ReadDecimal()
             Case "nchar"
-            Return ReadChar()
+            Return ReadString()
             Case "ntext"
             Return ReadString()
             Case "numeric"
@@ -242,7 +242,7 @@ Public Class SqlBinaryWriter
             Case "bit"
             WriteBoolean(CBool(objValue))
             Case "char"
-            WriteChar(CChar(objValue))
+            WriteString(CStr(objValue))
             Case "date"
             WriteDate(CDate(objValue))
             Case "datetime"
@@ -250,11 +250,12 @@ Public Class SqlBinaryWriter
             Case "datetime2"
             WriteDateTime(CDate(objValue))
             Case "datetimeoffset"
-            WriteTime(CType(objValue, System.TimeSpan))
+            WriteDateTime(CType(objValue, System.DateTimeOffset).DateTime)
+            WriteTime(CType(objValue, System.DateTimeOffset).Offset)
             Case "decimal"
             WriteDecimal(CDec(objValue))
             Case "float"
-            WriteSingle(CSng(objValue))
+            WriteDouble(CDbl(objValue))
             Case "image"
             WriteBlob(CType(objValue, Byte()))
             Case "int"
@@ -262,7 +263,7 @@ Public Class SqlBinaryWriter
             Case "money"
             WriteDecimal(CDec(objValue))
             Case "nchar"
-            WriteChar(CChar(objValue))
+            WriteString(CStr(objValue))
             Case "ntext"
             WriteString(CStr(objValue))
             Case "numeric"
@@ -752,14 +753,17 @@ Public Class SqlBinaryWriter
         Dim intRead As Integer
 
         ' Stream.Read may return fewer bytes than asked, so reading repeats until the length is
-        ' filled or Read returns 0.
+        ' filled. A zero read means the stream ended before it was.
         If intLength > 0 Then
             Dim intRemaining As Integer = intLength
             Do
                 intRead = m_sStream.Read(abytData, intOffset, intRemaining)
+                If intRead = 0 Then
+                    Throw New EndOfStreamException()
+                End If
                 intOffset += intRead
                 intRemaining -= intRead
-            Loop Until intRemaining = 0 OrElse intRead = 0
+            Loop Until intRemaining = 0
         End If
 
         Return abytData

@@ -37,13 +37,13 @@ Module modDatabase
         ' non-transaction overload.
         Using scCommand As New SqlClient.SqlCommand(strQuery, scConnection, stTransaction)
             scCommand.CommandTimeout = BUILD_COMMAND_TIMEOUT
-            Dim srReader As SqlDataReader = scCommand.ExecuteReader()
-            If srReader.HasRows Then
-                While srReader.Read()
-                    listTables.Add(srReader(0))
-                End While
-            End If
-            srReader.Close()
+            Using srReader As SqlDataReader = scCommand.ExecuteReader()
+                If srReader.HasRows Then
+                    While srReader.Read()
+                        listTables.Add(srReader(0))
+                    End While
+                End If
+            End Using
         End Using
 
         Return listTables
@@ -57,13 +57,13 @@ Module modDatabase
 
         Using scCommand As New SqlClient.SqlCommand(strQuery, scConnection)
             scCommand.CommandTimeout = BUILD_COMMAND_TIMEOUT
-            Dim srReader As SqlDataReader = scCommand.ExecuteReader()
-            If srReader.HasRows Then
-                While srReader.Read()
-                    listTables.Add(srReader(0))
-                End While
-            End If
-            srReader.Close()
+            Using srReader As SqlDataReader = scCommand.ExecuteReader()
+                If srReader.HasRows Then
+                    While srReader.Read()
+                        listTables.Add(srReader(0))
+                    End While
+                End If
+            End Using
         End Using
 
         Return listTables
@@ -316,10 +316,9 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
         End If
 
         ' Defaults are not part of this statement. They are changed through the separate drop
-        ' and add default constraint statements.
-        If cColumn.IsNullable Then strQuery += " NULL"
-
-        If cColumn.IsIdentity Then strQuery += " IDENTITY(1,1)"
+        ' and add default constraint statements. ALTER COLUMN takes no IDENTITY, so a column keeps
+        ' its own.
+        If cColumn.IsNullable Then strQuery += " NULL" Else strQuery += " NOT NULL"
 
         Return strQuery
 

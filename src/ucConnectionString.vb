@@ -14,7 +14,7 @@ Public Class ucConnectionString
 			Get
 				' Only moving and horizontal sizing get grab handles, matching the fixed height
 				' that SetBoundsCore enforces.
-				Return System.Windows.Forms.Design.SelectionRules.Moveable Or System.Windows.Forms.Design.SelectionRules.LeftSizeable Or System.Windows.Forms.Design.SelectionRules.RightSizeable
+				Return System.Windows.Forms.Design.SelectionRules.Visible Or System.Windows.Forms.Design.SelectionRules.Moveable Or System.Windows.Forms.Design.SelectionRules.LeftSizeable Or System.Windows.Forms.Design.SelectionRules.RightSizeable
 			End Get
 		End Property
 	End Class
@@ -134,8 +134,9 @@ Public Class ucConnectionString
 	End Sub
 
 	Protected Overrides Sub OnHandleDestroyed(ByVal e As System.EventArgs)
-		' Discovery is released with the window handle rather than in Dispose.
-		If (m_sdDiscovery IsNot Nothing) Then
+		' Discovery is released with the window handle rather than in Dispose, but kept while the
+		' handle is only recreated.
+		If (m_sdDiscovery IsNot Nothing) AndAlso Not RecreatingHandle Then
 			m_sdDiscovery.Dispose()
 		End If
 		MyBase.OnHandleDestroyed(e)

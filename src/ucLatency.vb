@@ -59,6 +59,14 @@ Public Class ucLatency
 	End Sub
 
 
+	Private Sub ucLatency_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+
+		' Only a thread abort ends the worker thread
+		If m_tTestThread IsNot Nothing Then m_tTestThread.Abort()
+
+	End Sub
+
+
 	Private Sub timTestTimer_Tick(sender As Object, e As EventArgs) Handles timTestTimer.Tick
 		Try
 

@@ -118,7 +118,8 @@ Public Class ucRemoteBackupRestore
         ' If connecting or listing drives fails, the connection input stays enabled so the user
         ' can correct it and retry.
         Try
-            ' Get SQL Backup object
+            ' Get SQL Backup object, releasing the one a failed try left
+            If m_sbBackup IsNot Nothing Then m_sbBackup.Dispose()
             m_sbBackup = New SqlBackup(csConnection.ConnectionStringMaster)
 
             ' Populate the drives

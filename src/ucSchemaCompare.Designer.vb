@@ -196,6 +196,7 @@ Partial Class ucSchemaCompare
         'butGenerate
         '
         Me.butGenerate.Dock = System.Windows.Forms.DockStyle.Bottom
+        Me.butGenerate.Enabled = False
         Me.butGenerate.Location = New System.Drawing.Point(0, 702)
         Me.butGenerate.Name = "butGenerate"
         Me.butGenerate.Size = New System.Drawing.Size(777, 23)

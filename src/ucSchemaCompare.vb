@@ -359,7 +359,8 @@ Public Class ucSchemaCompare
         End If
 
         butCompare.Enabled = True
-        butGenerate.Enabled = True
+        ' Generate needs the schemas of a successful comparison.
+        butGenerate.Enabled = m_dSource IsNot Nothing
     End Sub
 
     ''' <summary>

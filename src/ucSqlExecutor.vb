@@ -75,6 +75,7 @@ Public Class ucSqlExecutor
 
         ' Dispose of TabPage.
         tcTabs.TabPages.Remove(tpPage)
+        tpPage.Dispose()
     End Sub
 
 End Class

@@ -25,14 +25,15 @@ Public Class ucSqlExecutorTab
 
     ''' <summary>
     ''' The tab owns the connection passed through Connection and closes it when its handle goes
-    ''' away.
+    ''' away for good, not when the handle is only recreated.
     ''' </summary>
     Protected Overrides Sub OnHandleDestroyed(e As EventArgs)
         ' If the connection isn't null, we close it.
-        If m_scConnection IsNot Nothing Then
+        If m_scConnection IsNot Nothing AndAlso Not RecreatingHandle Then
             m_scConnection.Close()
             m_scConnection.Dispose()
         End If
+        MyBase.OnHandleDestroyed(e)
     End Sub
 
     Private Sub butExecute_Click(sender As Object, e As EventArgs) Handles butExecute.Click
@@ -85,7 +86,8 @@ Public Class ucSqlExecutorTab
     End Sub
 
     Private Sub m_scConnection_InfoMessage(sender As Object, e As SqlInfoMessageEventArgs) Handles m_scConnection.InfoMessage
-        If Not String.IsNullOrEmpty(e.Message) Then
+        ' e.Message joins the errors' texts, so it is shown only when there is no error to list.
+        If e.Errors.Count = 0 AndAlso Not String.IsNullOrEmpty(e.Message) Then
             AddMessage(e.Message)
         End If
 

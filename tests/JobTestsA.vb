@@ -136,8 +136,7 @@ Public Class JobTestsA
         Click(Find(ucTab, "butExecute"))
         Dim dgResult As DataGridView = tcOutput.TabPages(0).Controls(0)
         Assert.Equal("0x01AB", dgResult.Rows(0).Cells("b").Value)
-        Assert.Contains("line 2: hello", txtMessages.Text)
-        Assert.EndsWith("Query completed successfully." & vbCrLf, txtMessages.Text)
+        Assert.Equal("Error on line 2: hello" & vbCrLf & "Query completed successfully." & vbCrLf, txtMessages.Text)
 
         ' Without a selection the whole text runs; its error clears the grids and shows in Messages.
         txtQuery.Select(0, 0)
@@ -182,8 +181,8 @@ Public Class JobTestsA
 
         m_siServer.Run("Job7", "DROP TABLE [Probe]")
         StandIn.WaitFor(Function() File.ReadAllLines(strCsv).Last().EndsWith(",FAILED"))
-        ' The program never stops its timing thread; the test does, to spare the stand-in.
-        CType(GetType(ucLatency).GetField("m_tTestThread", NON_PUBLIC).GetValue(ucLat), Thread).Abort()
+        ' Disposing the tab stops its timing thread, which spares the stand-in.
+        ucLat.Dispose()
     End Sub
 
     <Fact>

@@ -126,8 +126,8 @@ Public Class JobTestsB
 
     <Fact>
     Public Sub Job5ExportToFileThenImportIntoAnotherDatabaseRebuildsItWhole()
-        CreateDatabase("Job5", "CREATE TABLE [Items] ([Id] [INT] NOT NULL IDENTITY(1,1), [Name] [NVARCHAR](50) NOT NULL DEFAULT (N'none'), [Price] [DECIMAL](10,2) NULL, [Data] [VARBINARY](MAX) NULL, PRIMARY KEY CLUSTERED ([Id] ASC))",
-                       "INSERT INTO [Items] ([Name], [Price], [Data]) VALUES (N'first', 1.50, 0x0102)", "INSERT INTO [Items] ([Price]) VALUES (2)",
+        CreateDatabase("Job5", "CREATE TABLE [Items] ([Id] [INT] NOT NULL IDENTITY(1,1), [Name] [NVARCHAR](50) NOT NULL DEFAULT (N'none'), [Price] [DECIMAL](10,2) NULL, [Data] [VARBINARY](MAX) NULL, [Weight] [FLOAT] NULL, [Code] [NCHAR](3) NULL, PRIMARY KEY CLUSTERED ([Id] ASC))",
+                       "INSERT INTO [Items] ([Name], [Price], [Data], [Weight], [Code]) VALUES (N'first', 1.50, 0x0102, 0.1, N'abc')", "INSERT INTO [Items] ([Price]) VALUES (2)",
                        "INSERT INTO [Items] ([Price]) VALUES (3)", "DELETE FROM [Items] WHERE [Id] = 2")
         ' Dropped first, the import target loses what it held.
         CreateDatabase("Job5Copy", "CREATE TABLE [Stale] ([Id] [INT] NULL)")
@@ -141,8 +141,8 @@ Public Class JobTestsB
         RunTask(ucTab.butLoad)
 
         Assert.Equal({"Operation complete", "Operation complete"}, m_lstMessages)
-        Assert.Equal({"Items (Id): Id int NOT NULL IDENTITY, Name nvarchar(50) NOT NULL DEFAULT (N'none'), Price decimal(10,2) NULL, Data varbinary(MAX) NULL"}, Describe("Job5Copy"))
-        Assert.Equal({"1|first|1.50|01-02", "3|none|3.00|"}, Rows("Job5Copy", "SELECT * FROM [Items] ORDER BY [Id]"))
+        Assert.Equal({"Items (Id): Id int NOT NULL IDENTITY, Name nvarchar(50) NOT NULL DEFAULT (N'none'), Price decimal(10,2) NULL, Data varbinary(MAX) NULL, Weight float NULL, Code nchar(3) NULL"}, Describe("Job5Copy"))
+        Assert.Equal({"1|first|1.50|01-02|0.1|abc", "3|none|3.00|||"}, Rows("Job5Copy", "SELECT * FROM [Items] ORDER BY [Id]"))
     End Sub
 
     <Fact>
@@ -193,7 +193,7 @@ Public Class JobTestsB
 
     <Fact>
     Public Sub Job8SchemaFileAppliedToAnotherDatabaseAddsWhatItLacksAndListsIt()
-        CreateDatabase("Job8", "CREATE TABLE [Orders] ([Id] [INT] NOT NULL IDENTITY(1,1), [Note] [NVARCHAR](100) NULL DEFAULT (N'-'), [Qty] [INT] NOT NULL DEFAULT ((1)), PRIMARY KEY CLUSTERED ([Id] ASC))",
+        CreateDatabase("Job8", "CREATE TABLE [Orders] ([Id] [BIGINT] NOT NULL IDENTITY(1,1), [Note] [NVARCHAR](100) NULL DEFAULT (N'-'), [Qty] [INT] NOT NULL DEFAULT ((1)), PRIMARY KEY CLUSTERED ([Id] ASC))",
                        "CREATE TABLE [Customers] ([Id] [INT] NOT NULL, [Name] [NVARCHAR](50) NULL, PRIMARY KEY CLUSTERED ([Id] ASC))")
         CreateDatabase("Job8Old", "CREATE TABLE [Orders] ([Id] [INT] NOT NULL IDENTITY(1,1), [Note] [NVARCHAR](100) NULL)", "INSERT INTO [Orders] ([Note]) VALUES (N'old')")
         Dim ucTab As ucSchemaUpdate = ShowMain(5).UcSchemaUpdate1
@@ -205,7 +205,7 @@ Public Class JobTestsB
         RunTask(ucTab.butApply)
 
         Assert.Equal({"Operation complete"}, m_lstMessages)
-        Assert.Equal({"Changed default of Orders.Note to (N'-')", "Added column Orders.Qty", "Changed primary key of Orders to (Id)", "Created table Customers"}, m_astrShown)
+        Assert.Equal({"Changed column Orders.Id from int NOT NULL IDENTITY to bigint NOT NULL IDENTITY", "Changed default of Orders.Note to (N'-')", "Added column Orders.Qty", "Changed primary key of Orders to (Id)", "Created table Customers"}, m_astrShown)
         Assert.Equal(Describe("Job8"), Describe("Job8Old"))
     End Sub
 
@@ -251,7 +251,13 @@ Public Class JobTestsB
         CreateDatabase("Job10Dest", "CREATE TABLE [Shared] ([Id] [INT] NOT NULL, [Name] [NVARCHAR](20) NULL, [Old] [INT] NULL)", "CREATE TABLE [OnlyDest] ([Id] [INT] NULL)")
         Dim ucTab As ucSchemaCompare = ShowMain(7).UcSchemaCompare1
 
+        ' Generate stays off until a comparison has succeeded.
         ucTab.csSource.ConnectionString = m_siServer.ConnectionString("Job10Source")
+        ucTab.csDest.ConnectionString = m_siServer.ConnectionString("Job10Missing")
+        RunTask(ucTab.butCompare)
+        Assert.StartsWith("Error: Cannot open database ""Job10Missing""", m_lstMessages.Single())
+        Assert.False(ucTab.butGenerate.Enabled)
+        m_lstMessages.Clear()
         ucTab.csDest.ConnectionString = m_siServer.ConnectionString("Job10Dest")
         RunTask(ucTab.butCompare)
         ucTab.butGenerate.PerformClick()

@@ -97,14 +97,14 @@ Public Class SchemaTests
     <Fact>
     Public Sub BinaryRoundTripKeepsSchemaAndRows()
         Dim dSaved As Database = Db("A", Col("Id", "int"), Col("Name", "nvarchar", 20, "('x')"), Col("Price", "decimal", 18), Col("Stamp", "datetime"),
-                                    Col("Key", "uniqueidentifier"), Col("Data", "varbinary", -1))
+                                    Col("Key", "uniqueidentifier"), Col("Data", "varbinary", -1), Col("Moment", "datetimeoffset", 7))
         Dim dtRows As New DataTable
-        For Each oType In {GetType(Integer), GetType(String), GetType(Decimal), GetType(Date), GetType(Guid), GetType(Byte())}
+        For Each oType In {GetType(Integer), GetType(String), GetType(Decimal), GetType(Date), GetType(Guid), GetType(Byte()), GetType(DateTimeOffset)}
             dtRows.Columns.Add().DataType = oType
         Next
-        Dim aobjRow() As Object = {7, "Zoë", 12.5D, New Date(2020, 2, 3, 4, 5, 6), Guid.NewGuid(), New Byte() {1, 2, 3}}
+        Dim aobjRow() As Object = {7, "Zoë", 12.5D, New Date(2020, 2, 3, 4, 5, 6), Guid.NewGuid(), New Byte() {1, 2, 3}, New DateTimeOffset(2020, 2, 3, 4, 5, 6, TimeSpan.FromHours(2))}
         dtRows.Rows.Add(aobjRow)
-        dtRows.Rows.Add(8, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
+        dtRows.Rows.Add(8, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
 
         Using msData As New MemoryStream
             Using bwWriter As New SqlBinaryWriter(msData)
@@ -121,7 +121,7 @@ Public Class SchemaTests
 
                 Assert.Equal(2, bwReader.LoadTableRowCount())
                 Assert.Equal(aobjRow, bwReader.LoadTableRow(tLoaded))
-                Assert.Equal(New Object() {8, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value}, bwReader.LoadTableRow(tLoaded))
+                Assert.Equal(New Object() {8, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value}, bwReader.LoadTableRow(tLoaded))
             End Using
             Assert.Equal(msData.Length, msData.Position)
         End Using
