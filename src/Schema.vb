@@ -76,7 +76,7 @@ Namespace Global.Valtatia.DatabaseUpgrade
                 ' A changed key is dropped before its columns are altered and created after them.
                 Dim blnKeyChanged As Boolean = tWanted.PrimaryKeys.Count <> tLive.PrimaryKeys.Count OrElse
                     tWanted.PrimaryKeys.Except(tLive.PrimaryKeys, StringComparer.OrdinalIgnoreCase).Any()
-                If blnKeyChanged AndAlso tLive.PrimaryKeyConstraint IsNot Nothing Then lstScripts.Add(GenerateDropPrimareKeyConstraint(tLive))
+                If blnKeyChanged AndAlso tLive.PrimaryKeyConstraint IsNot Nothing Then lstScripts.Add(GenerateDropPrimaryKeyConstraint(tLive))
 
                 For Each cWanted As Column In tWanted.Columns
                     Dim strName As String = tLive.TableName & "." & cWanted.FieldName

@@ -172,7 +172,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
         Size = 1
         Precision = 2
         Scale = 3
-        [PrecisionScale] = 4
+        PrecisionScale = 4
     End Enum
 
     ''' <summary>
@@ -261,7 +261,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 
     End Function
 
-    Friend Function GenerateAddColumn(ByVal strTableName As String, ByVal cColumn As Column)
+    Friend Function GenerateAddColumn(ByVal strTableName As String, ByVal cColumn As Column) As String
 
         ' The type name goes through the same bracket quoting as identifiers, so a system type
         ' is written as, for example, [INT].
@@ -324,7 +324,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 
     End Function
 
-    Friend Function GenerateAddTable(ByVal tTable As Table)
+    Friend Function GenerateAddTable(ByVal tTable As Table) As String
 
         Dim strQuery As String
         Dim listColumns As New Generic.List(Of String)
@@ -370,7 +370,7 @@ WHERE [CONSTRAINT_TYPE] = 'PRIMARY KEY' AND [TABLE_SCHEMA] = 'dbo' AND [TABLE_NA
 
     End Function
 
-    Friend Function GenerateDropPrimareKeyConstraint(ByVal tTable As Table) As String
+    Friend Function GenerateDropPrimaryKeyConstraint(ByVal tTable As Table) As String
         ' PrimaryKeyConstraint must hold the constraint name as it exists on the server,
         ' because a key created without a name gets a generated one.
         Return "ALTER TABLE [" + QuoteName(tTable.TableName) + "] DROP CONSTRAINT [" + QuoteName(tTable.PrimaryKeyConstraint) + "]"
