@@ -337,10 +337,10 @@ Public Class SqlBinaryWriter
         tTable.TableName = ReadString()
 
         ' Get the number of colums (max 255)
-        Dim intFields As Byte = ReadByte()
+        Dim bytFields As Byte = ReadByte()
 
         Dim intField As Integer
-        For intField = 0 To intFields - 1
+        For intField = 0 To bytFields - 1
             tTable.Columns.Add(ReadSchemaColumn(tTable))
         Next
 

@@ -97,7 +97,7 @@ Public Class ucLocalBackupRestore
 		Dim dab As Database
 		Dim tbl As Table
 		Dim strCommand As String
-		Dim lngRows As Integer
+		Dim intRows As Integer
 
 		If params.Mode = 0 Then
 			m_bwWorker.ReportProgress(0, New WorkerStatus("Opening file..."))
@@ -116,9 +116,9 @@ Public Class ucLocalBackupRestore
 
 						' The load reads tables back in this same order, because the file is read
 						' one table after another.
-						For lngTable As Integer = 0 To dab.Tables.Count - 1
-							tbl = dab.Tables(lngTable)
-							m_bwWorker.ReportProgress(0, New WorkerStatus("Saving table """ & tbl.TableName & """...", lngTable, dab.Tables.Count))
+						For intTable As Integer = 0 To dab.Tables.Count - 1
+							tbl = dab.Tables(intTable)
+							m_bwWorker.ReportProgress(0, New WorkerStatus("Saving table """ & tbl.TableName & """...", intTable, dab.Tables.Count))
 
 							' Once a transaction is open on the connection, every command on it
 							' has to be given that transaction. This one is never committed, and
@@ -131,13 +131,13 @@ Public Class ucLocalBackupRestore
 									' rows to read.
 									strCommand = "SELECT COUNT(*) FROM " & QuoteIdentifier(tbl.TableName) & ";"
 									Using scc As New SqlCommand(strCommand, sc, sct)
-										lngRows = CInt(scc.ExecuteScalar())
+										intRows = CInt(scc.ExecuteScalar())
 									End Using
 
 									strCommand = "SELECT * FROM " & QuoteIdentifier(tbl.TableName) & ";"
 									Using scr As New SqlCommand(strCommand, sc, sct)
 										Using sdr As SqlDataReader = scr.ExecuteReader()
-											bw.StoreTable(tbl, lngRows, sdr)
+											bw.StoreTable(tbl, intRows, sdr)
 										End Using
 									End Using
 								End Using
@@ -185,12 +185,12 @@ Public Class ucLocalBackupRestore
 							End Using
 						Next
 
-						For lngTable As Integer = 0 To dab.Tables.Count - 1
-							tbl = dab.Tables(lngTable)
+						For intTable As Integer = 0 To dab.Tables.Count - 1
+							tbl = dab.Tables(intTable)
 							' Each table gets its own transaction. Tables committed before a
 							' failure stay loaded.
 							Using sct As SqlTransaction = scConnect.BeginTransaction()
-								m_bwWorker.ReportProgress(0, New WorkerStatus("Loading table from """ & tbl.TableName & """...", lngTable, dab.Tables.Count))
+								m_bwWorker.ReportProgress(0, New WorkerStatus("Loading table from """ & tbl.TableName & """...", intTable, dab.Tables.Count))
 
 								Using dtd As New DataTable(tbl.TableName)
 									strCommand = "SELECT * FROM " & QuoteIdentifier(tbl.TableName)
@@ -201,9 +201,9 @@ Public Class ucLocalBackupRestore
 											' back have matching columns.
 											sda.FillSchema(dtd, SchemaType.Source)
 
-											lngRows = bw.LoadTableRowCount()
+											intRows = bw.LoadTableRowCount()
 
-											For lngRow As Integer = 0 To lngRows - 1
+											For intRow As Integer = 0 To intRows - 1
 												dtd.Rows.Add(bw.LoadTableRow(tbl))
 
 												' Rows go to the server in batches of 1000 to limit

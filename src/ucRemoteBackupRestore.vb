@@ -413,11 +413,11 @@ Public Class ucRemoteBackupRestore
 
             ' Add folders and files
             Dim lviItem As ListViewItem
-            For Each strFile As SqlBackup.SqlDirectoryEntry In m_sbBackup.GetDirectory(strFolder)
-                lviItem = New ListViewItem(strFile.Name)
+            For Each sdeEntry As SqlBackup.SqlDirectoryEntry In m_sbBackup.GetDirectory(strFolder)
+                lviItem = New ListViewItem(sdeEntry.Name)
                 ' Index 1 is the document icon and index 0 the folder icon, matching the ilImages
                 ' key order. Other code tests these same numbers to tell files from folders.
-                lviItem.ImageIndex = If(strFile.IsFile, 1, 0)
+                lviItem.ImageIndex = If(sdeEntry.IsFile, 1, 0)
                 lvFiles.Items.Add(lviItem)
             Next
         End If

@@ -161,7 +161,7 @@ Public Class ucSchemaCompare
         Dim oParams As WorkerParams = CType(e.Argument, WorkerParams)
         Dim dSource As Database
         Dim dDest As Database
-        Dim dResult As New List(Of Difference)
+        Dim lstDifferences As New List(Of Difference)
         Dim blnFound As Boolean
 
         ' Only one source field is ever set, so a connection string means a live database and
@@ -174,12 +174,12 @@ Public Class ucSchemaCompare
                 connDb.Open()
                 ' The schema is read inside a transaction that is always rolled back, so nothing
                 ' done through it is committed.
-                Using dtDb As System.Data.SqlClient.SqlTransaction = connDb.BeginTransaction
+                Using stDb As System.Data.SqlClient.SqlTransaction = connDb.BeginTransaction
                     m_bwWorker.ReportProgress(0, New WorkerStatus("Building source schema..."))
 
-                    dSource = Schema.GetDatabaseSchema(connDb, dtDb)
+                    dSource = Schema.GetDatabaseSchema(connDb, stDb)
 
-                    dtDb.Rollback()
+                    stDb.Rollback()
                 End Using
                 connDb.Close()
             End Using
@@ -191,12 +191,12 @@ Public Class ucSchemaCompare
         m_bwWorker.ReportProgress(0, New WorkerStatus("Connecting to destination database..."))
         Using connDb As New System.Data.SqlClient.SqlConnection(oParams.DestConnectionString)
             connDb.Open()
-            Using dtDb As System.Data.SqlClient.SqlTransaction = connDb.BeginTransaction
+            Using stDb As System.Data.SqlClient.SqlTransaction = connDb.BeginTransaction
                 m_bwWorker.ReportProgress(0, New WorkerStatus("Building destination schema..."))
 
-                dDest = Schema.GetDatabaseSchema(connDb, dtDb)
+                dDest = Schema.GetDatabaseSchema(connDb, stDb)
 
-                dtDb.Rollback()
+                stDb.Rollback()
             End Using
             connDb.Close()
         End Using
@@ -215,7 +215,7 @@ Public Class ucSchemaCompare
                 End If
             Next
             If blnFound = False Then
-                dResult.Add(New Difference(tableSource.TableName, "Only in source"))
+                lstDifferences.Add(New Difference(tableSource.TableName, "Only in source"))
             End If
         Next
 
@@ -230,7 +230,7 @@ Public Class ucSchemaCompare
                 End If
             Next
             If blnFound = False Then
-                dResult.Add(New Difference(tableDest.TableName, "Only in dest"))
+                lstDifferences.Add(New Difference(tableDest.TableName, "Only in dest"))
             End If
         Next
 
@@ -249,7 +249,7 @@ Public Class ucSchemaCompare
                             End If
                         Next
                         If blnFound = False Then
-                            dResult.Add(New Difference(tableSource.TableName & "." & fld.FieldName, "Only in source", fld.ToString, String.Empty))
+                            lstDifferences.Add(New Difference(tableSource.TableName & "." & fld.FieldName, "Only in source", fld.ToString, String.Empty))
                         End If
                     Next
 
@@ -267,7 +267,7 @@ Public Class ucSchemaCompare
                             ' The object name uses the source table's casing even for dest-only
                             ' columns. The two table names matched ignoring case, so either
                             ' spelling may differ.
-                            dResult.Add(New Difference(tableSource.TableName & "." & fld.FieldName, "Only in dest", String.Empty, fld.ToString))
+                            lstDifferences.Add(New Difference(tableSource.TableName & "." & fld.FieldName, "Only in dest", String.Empty, fld.ToString))
                         End If
                     Next
 
@@ -292,7 +292,7 @@ Public Class ucSchemaCompare
 
                                 ' The table part comes from source and the column part from dest.
                                 ' With dbo.Orders and ORDERS.qty, the result is "Orders.qty".
-                                dResult.Add(New Difference(tableSource.TableName & "." & colDest.FieldName, "Changed", colSource.ToString, colDest.ToString))
+                                lstDifferences.Add(New Difference(tableSource.TableName & "." & colDest.FieldName, "Changed", colSource.ToString, colDest.ToString))
                                 Exit For
                             End If
                         Next
@@ -304,7 +304,7 @@ Public Class ucSchemaCompare
             Next
         Next
 
-        e.Result = New WorkerResult With {.Differences = dResult, .Source = dSource, .Dest = dDest}
+        e.Result = New WorkerResult With {.Differences = lstDifferences, .Source = dSource, .Dest = dDest}
     End Sub
 
     Private Sub m_bwWorker_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles m_bwWorker.ProgressChanged

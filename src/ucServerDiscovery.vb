@@ -67,8 +67,8 @@ Public Class ucServerDiscovery
 
             tnServer = New TreeNode(sfServer.DataSource)
 
-            For Each strPair As KeyValuePair(Of String, String) In sfServer.Properties
-                Dim tnChild As New TreeNode(strPair.Key & " = " & strPair.Value)
+            For Each kvpProperty As KeyValuePair(Of String, String) In sfServer.Properties
+                Dim tnChild As New TreeNode(kvpProperty.Key & " = " & kvpProperty.Value)
 
                 tnServer.Nodes.Add(tnChild)
             Next

@@ -48,15 +48,15 @@ Public Class ucSqlExecutor
     End Sub
 
     Private Function CreatePage(scConnection As SqlConnection) As TabPage
-        Dim scStringBuidler As SqlConnectionStringBuilder
+        Dim scStringBuilder As SqlConnectionStringBuilder
 
         Dim ucPage As New ucSqlExecutorTab()
         ucPage.Connection = scConnection
         ' The opened connection's string is parsed to build a "Catalog - Source" caption.
-        scStringBuidler = New SqlConnectionStringBuilder(scConnection.ConnectionString)
+        scStringBuilder = New SqlConnectionStringBuilder(scConnection.ConnectionString)
 
         ' Create new TabPage object.
-        Dim tpPage As New TabPage(scStringBuidler.InitialCatalog & " - " & scStringBuidler.DataSource)
+        Dim tpPage As New TabPage(scStringBuilder.InitialCatalog & " - " & scStringBuilder.DataSource)
         tpPage.Controls.Add(ucPage)
 
         ucPage.Dock = DockStyle.Fill

@@ -193,22 +193,22 @@ Public Class ucSqlExecutorTab
             End If
         Next
 
-        For Each rowRow As DataRow In dtTable.Rows
+        For Each drRow As DataRow In dtTable.Rows
             drNew = dnewTable.NewRow()
 
             For Each dcColumn As DataColumn In dtTable.Columns
                 ' If it's a blob, convert to hex.
                 If dcColumn.DataType Is GetType(Byte()) Then
-                    If rowRow.IsNull(dcColumn.Ordinal) Then
+                    If drRow.IsNull(dcColumn.Ordinal) Then
                         ' The column is now String, so a null blob is shown as literal text. Nulls
                         ' in other columns are copied as DBNull.
                         drNew(dcColumn.Ordinal) = "<NULL>"
                     Else
                         ' {&H1, &HAB} becomes "0x01AB", and an empty array gives "0x".
-                        drNew(dcColumn.Ordinal) = Bin2Hex(rowRow(dcColumn.Ordinal))
+                        drNew(dcColumn.Ordinal) = Bin2Hex(drRow(dcColumn.Ordinal))
                     End If
                 Else
-                    drNew(dcColumn.Ordinal) = rowRow(dcColumn.Ordinal)
+                    drNew(dcColumn.Ordinal) = drRow(dcColumn.Ordinal)
                 End If
             Next
             dnewTable.Rows.Add(drNew)
@@ -241,8 +241,8 @@ Public Class ucSqlExecutorTab
         Dim sbReturn As New StringBuilder
         sbReturn.Append("0x")
 
-        For Each Number As Byte In abytData
-            sbReturn.Append(Number.ToString("X2"))
+        For Each bytValue As Byte In abytData
+            sbReturn.Append(bytValue.ToString("X2"))
         Next
 
         Return sbReturn.ToString()
