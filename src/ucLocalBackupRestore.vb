@@ -158,7 +158,7 @@ Public Class ucLocalBackupRestore
 					m_bwWorker.ReportProgress(0, New WorkerStatus("Connecting to server..."))
 					' The connection opens on master, so it works even when the target database
 					' does not exist yet.
-					Using scConnect As New SqlConnection(ConnectionStringRemoveDatabase(params.ConnectionString))
+					Using scConnect As New SqlConnection(ConnectionStringToMaster(params.ConnectionString))
 						scConnect.Open()
 
 						' Keeps this connection off the target database so it can be dropped.
@@ -268,8 +268,7 @@ Public Class ucLocalBackupRestore
 		Dim cbd As New SqlConnectionStringBuilder(strConnectionString)
 		Return (cbd.InitialCatalog)
 	End Function
-	Private Function ConnectionStringRemoveDatabase(strConnectionString As String) As String
-		' Despite the name, this sets Initial Catalog to master rather than removing it.
+	Private Function ConnectionStringToMaster(strConnectionString As String) As String
 		Dim cbd As New SqlConnectionStringBuilder(strConnectionString) With {.InitialCatalog = "master"}
 		Return cbd.ConnectionString
 	End Function
