@@ -299,10 +299,9 @@ DROP TABLE #filetmpfin;"
     End Function
 
     Public Sub CopyRemoteFile(strRemotePath As String, strLocalPath As String)
-        Dim strSql1 As String = strRemotePath.Replace("'", "''")
         ' SINGLE_BLOB returns the whole server-side file as one row with one varbinary(max)
         ' column. The server process, not this machine, must be able to read the path.
-        Dim strSql As String = "SELECT CAST(b AS VARBINARY(MAX)) FROM OPENROWSET(BULK N'" & strSql1 & "', SINGLE_BLOB) a(b)"
+        Dim strSql As String = "SELECT CAST(b AS VARBINARY(MAX)) FROM OPENROWSET(BULK N'" & strRemotePath.Replace("'", "''") & "', SINGLE_BLOB) a(b)"
         Using scCmd As New SqlCommand(strSql, m_scConnection)
             ' SequentialAccess lets GetBytes stream the column in chunks instead of loading the
             ' whole file into memory, but offsets may only move forward.

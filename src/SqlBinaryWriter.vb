@@ -422,7 +422,6 @@ Public Class SqlBinaryWriter
         WriteBitField(cColumn.FieldTypeParam1 IsNot Nothing)
         WriteBitField(cColumn.FieldTypeParam2 IsNot Nothing)
         WriteBitField(cColumn.IsNullable)
-        ' The default is written through CStr, so it always comes back as a string.
         WriteBitField(cColumn.DefaultValue IsNot Nothing)
         WriteBitField(cColumn.IsIdentity)
         WriteBitField(tTable.PrimaryKeys.Contains(cColumn.FieldName))
@@ -441,7 +440,7 @@ Public Class SqlBinaryWriter
             WriteInteger(CInt(cColumn.FieldTypeParam2))
         End If
         If cColumn.DefaultValue IsNot Nothing Then
-            WriteString(CStr(cColumn.DefaultValue))
+            WriteString(cColumn.DefaultValue)
         End If
 
     End Sub

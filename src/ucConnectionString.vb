@@ -184,7 +184,6 @@ Public Class ucConnectionString
 		If (cmbServer.Text.Length > 0) AndAlso (cmbAuthentication.SelectedIndex <> 1 OrElse ((txtUsername.Text.Length > 0) AndAlso (txtPassword.Text.Length > 0))) AndAlso (Not (m_blnDatastoresValid)) Then
 			Cursor = Cursors.WaitCursor
 			Try
-				Cursor = Cursors.WaitCursor
 				PopulateDataStores()
 				' Left false on failure so the next dropdown tries again.
 				m_blnDatastoresValid = True

@@ -264,7 +264,7 @@ Public Class ucLocalBackupRestore
 		butSave.Enabled = True
 	End Sub
 
-	Private Function GetDatabase(strConnectionString) As String
+	Private Function GetDatabase(strConnectionString As String) As String
 		Dim cbd As New SqlConnectionStringBuilder(strConnectionString)
 		Return (cbd.InitialCatalog)
 	End Function

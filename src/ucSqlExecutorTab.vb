@@ -145,7 +145,7 @@ Public Class ucSqlExecutorTab
                 ' Destroy all children.
                 For Each ctlChild As Control In tpPage.Controls
                     If TypeOf (ctlChild) Is IDisposable Then
-                        DirectCast(ctlChild, IDisposable).Dispose()
+                        ctlChild.Dispose()
                     End If
                 Next
                 tpPage.Controls.Clear()
