@@ -120,7 +120,7 @@ Public Class ucSchemaCompare
 
     Private Sub butSourceXmlBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butSourceXmlBrowse.Click
         Using dOpen As New System.Windows.Forms.OpenFileDialog
-            dOpen.Title = "Select GetXmlNamespace Schema File"
+            dOpen.Title = "Select XML Schema File"
             dOpen.Filter = "XML Schema Files|*.xml|All Files (*.*)|*.*"
 
             If dOpen.ShowDialog = Windows.Forms.DialogResult.OK Then
