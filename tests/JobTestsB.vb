@@ -97,13 +97,13 @@ Public Class JobTestsB
         End Using
     End Function
 
-    ''' <summary>Each row's values joined by |, binary as hex.</summary>
+    ''' <summary>Each row's values joined by |, binary as hex, a DateTimeOffset with its offset.</summary>
     Private Function Rows(strDatabase As String, strSql As String) As String()
         Dim dtRows As New DataTable
         Using sdaRows As New SqlDataAdapter(strSql, m_siServer.ConnectionString(strDatabase))
             sdaRows.Fill(dtRows)
         End Using
-        Return dtRows.Rows.Cast(Of DataRow)().Select(Function(dr) String.Join("|", dr.ItemArray.Select(Function(o) If(TypeOf o Is Byte(), BitConverter.ToString(o), Convert.ToString(o))))).ToArray()
+        Return dtRows.Rows.Cast(Of DataRow)().Select(Function(dr) String.Join("|", dr.ItemArray.Select(Function(o) If(TypeOf o Is Byte(), BitConverter.ToString(o), If(TypeOf o Is DateTimeOffset, CType(o, DateTimeOffset).ToString("o"), Convert.ToString(o)))))).ToArray()
     End Function
 
     ''' <summary>A procedure's stored, encrypted definition, which only the admin connection reads.</summary>
@@ -126,8 +126,8 @@ Public Class JobTestsB
 
     <Fact>
     Public Sub Job5ExportToFileThenImportIntoAnotherDatabaseRebuildsItWhole()
-        CreateDatabase("Job5", "CREATE TABLE [Items] ([Id] [INT] NOT NULL IDENTITY(1,1), [Name] [NVARCHAR](50) NOT NULL DEFAULT (N'none'), [Price] [DECIMAL](10,2) NULL, [Data] [VARBINARY](MAX) NULL, [Weight] [FLOAT] NULL, [Code] [NCHAR](3) NULL, PRIMARY KEY CLUSTERED ([Id] ASC))",
-                       "INSERT INTO [Items] ([Name], [Price], [Data], [Weight], [Code]) VALUES (N'first', 1.50, 0x0102, 0.1, N'abc')", "INSERT INTO [Items] ([Price]) VALUES (2)",
+        CreateDatabase("Job5", "CREATE TABLE [Items] ([Id] [INT] NOT NULL IDENTITY(1,1), [Name] [NVARCHAR](50) NOT NULL DEFAULT (N'none'), [Price] [DECIMAL](10,2) NULL, [Data] [VARBINARY](MAX) NULL, [Weight] [FLOAT] NULL, [Code] [NCHAR](3) NULL, [Stamp] [DATETIMEOFFSET](7) NULL, [Doc] [XML] NULL, PRIMARY KEY CLUSTERED ([Id] ASC))",
+                       "INSERT INTO [Items] ([Name], [Price], [Data], [Weight], [Code], [Stamp], [Doc]) VALUES (N'first', 1.50, 0x0102, 0.1, N'abc', '2026-03-04 05:06:07 +02:00', N'<a b=""1""/>')", "INSERT INTO [Items] ([Price]) VALUES (2)",
                        "INSERT INTO [Items] ([Price]) VALUES (3)", "DELETE FROM [Items] WHERE [Id] = 2")
         ' Dropped first, the import target loses what it held.
         CreateDatabase("Job5Copy", "CREATE TABLE [Stale] ([Id] [INT] NULL)")
@@ -141,8 +141,9 @@ Public Class JobTestsB
         RunTask(ucTab.butLoad)
 
         Assert.Equal({"Operation complete", "Operation complete"}, m_lstMessages)
-        Assert.Equal({"Items (Id): Id int NOT NULL IDENTITY, Name nvarchar(50) NOT NULL DEFAULT (N'none'), Price decimal(10,2) NULL, Data varbinary(MAX) NULL, Weight float NULL, Code nchar(3) NULL"}, Describe("Job5Copy"))
-        Assert.Equal({"1|first|1.50|01-02|0.1|abc", "3|none|3.00|||"}, Rows("Job5Copy", "SELECT * FROM [Items] ORDER BY [Id]"))
+        Assert.Equal({"Items (Id): Id int NOT NULL IDENTITY, Name nvarchar(50) NOT NULL DEFAULT (N'none'), Price decimal(10,2) NULL, Data varbinary(MAX) NULL, Weight float NULL, Code nchar(3) NULL, Stamp datetimeoffset(7) NULL, Doc xml NULL"}, Describe("Job5Copy"))
+        ' The xml reads back as the server serialises it, from the saved database as from the copy.
+        Assert.Equal({"1|first|1.50|01-02|0.1|abc|2026-03-04T05:06:07.0000000+02:00|<a b=""1"" />", "3|none|3.00|||||"}, Rows("Job5Copy", "SELECT * FROM [Items] ORDER BY [Id]"))
     End Sub
 
     <Fact>

@@ -37,7 +37,7 @@ Partial Public Class Engine
     Private ReadOnly m_dicGenerations As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
     Private Shared s_lngTransactionId As Long
     Private Shared ReadOnly s_ciInvariant As CultureInfo = CultureInfo.InvariantCulture
-    Private Shared ReadOnly s_setWireTypes As New HashSet(Of String) From {"int", "bigint", "smallint", "tinyint", "bit", "decimal", "numeric", "money", "float", "real", "date", "datetime", "datetime2", "time",
+    Private Shared ReadOnly s_setWireTypes As New HashSet(Of String) From {"int", "bigint", "smallint", "tinyint", "bit", "decimal", "numeric", "money", "float", "real", "date", "datetime", "datetime2", "datetimeoffset", "time",
         "char", "varchar", "nchar", "nvarchar", "binary", "varbinary", "uniqueidentifier", "text", "ntext", "xml", "image"}
 #End Region
 
@@ -112,7 +112,7 @@ Partial Public Class Engine
         End SyncLock
     End Function
 
-    ''' <summary>Inserts the rows of a bulk load, all or none; identity columns take the given values only with keepIdentity.</summary>
+    ''' <summary>Inserts the rows of a bulk load, all or none; identity columns take the given values only with keepIdentity, xml columns their text without a byte order mark.</summary>
     Public Sub BulkInsert(session As Session, tableName As String, columns As List(Of ResultColumn), rows As List(Of Object()), keepIdentity As Boolean)
         Dim stState As SessionState = GetState(session)
         SyncLock stState
@@ -126,7 +126,7 @@ Partial Public Class Engine
             Try
                 Atomic(scn, Sub()
                                 For Each aobjRow As Object() In rows
-                                    Exec(scn, strSql, lstIndexes.Select(Function(k) aobjRow(k)).ToArray())
+                                    Exec(scn, strSql, lstIndexes.Select(Function(k) If(columns(k).TypeName = "xml" AndAlso TypeOf aobjRow(k) Is String, CStr(aobjRow(k)).TrimStart(ChrW(&HFEFF)), aobjRow(k))).ToArray())
                                 Next
                             End Sub)
             Catch ex As SqliteException
@@ -468,11 +468,12 @@ Partial Public Class Engine
         Return rcColumn
     End Function
 
-    ''' <summary>A .NET value as SQLite keeps it: dates and times as sortable text, GUIDs as text, bits as 0 and 1.</summary>
+    ''' <summary>A .NET value as SQLite keeps it: dates and times as sortable text, with their offset, GUIDs as text, bits as 0 and 1.</summary>
     Private Shared Function ToSqlite(objValue As Object) As Object
         If objValue Is Nothing OrElse TypeOf objValue Is DBNull Then Return DBNull.Value
         If TypeOf objValue Is Guid Then Return objValue.ToString().ToUpperInvariant()
         If TypeOf objValue Is DateTime Then Return CDate(objValue).ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF", s_ciInvariant)
+        If TypeOf objValue Is DateTimeOffset Then Return CType(objValue, DateTimeOffset).ToString("yyyy-MM-dd HH:mm:ss.FFFFFFF zzz", s_ciInvariant)
         If TypeOf objValue Is TimeSpan Then Return CType(objValue, TimeSpan).ToString("c", s_ciInvariant)
         If TypeOf objValue Is Decimal Then Return CDec(objValue).ToString(s_ciInvariant)
         If TypeOf objValue Is Boolean Then Return If(CBool(objValue), 1L, 0L)
@@ -495,14 +496,26 @@ Partial Public Class Engine
                 Case "real" : Return Convert.ToSingle(objValue, s_ciInvariant)
                 Case "date" : Return DateTime.Parse(CStr(objValue), s_ciInvariant).Date
                 Case "datetime", "datetime2" : Return DateTime.Parse(CStr(objValue), s_ciInvariant)
+                Case "datetimeoffset" : Return DateTimeOffset.Parse(CStr(objValue), s_ciInvariant)
                 Case "time" : Return TimeSpan.Parse(CStr(objValue), s_ciInvariant)
                 Case "uniqueidentifier" : Return If(TypeOf objValue Is Byte(), New Guid(CType(objValue, Byte())), Guid.Parse(CStr(objValue)))
                 Case "binary", "varbinary", "image" : Return If(TypeOf objValue Is Byte(), objValue, Encoding.UTF8.GetBytes(Convert.ToString(objValue, s_ciInvariant)))
+                Case "xml" : Return SerializeXml(Convert.ToString(objValue, s_ciInvariant))
                 Case Else : Return If(TypeOf objValue Is Byte(), Encoding.UTF8.GetString(CType(objValue, Byte())), Convert.ToString(objValue, s_ciInvariant))
             End Select
         Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is InvalidCastException
             Throw New EngineError(245, "Conversion failed when converting the value '" & Convert.ToString(objValue, s_ciInvariant) & "' to data type " & rcColumn.TypeName & ".")
         End Try
+    End Function
+
+    ''' <summary>xml text as SQL Server gives back the value it parsed: no declaration, an empty element as &lt;a /&gt;.</summary>
+    Private Shared Function SerializeXml(strText As String) As String
+        Dim sbXml As New StringBuilder
+        Using xrReader As Xml.XmlReader = Xml.XmlReader.Create(New IO.StringReader(strText), New Xml.XmlReaderSettings With {.ConformanceLevel = Xml.ConformanceLevel.Fragment}),
+              xwWriter As Xml.XmlWriter = Xml.XmlWriter.Create(sbXml, New Xml.XmlWriterSettings With {.ConformanceLevel = Xml.ConformanceLevel.Fragment, .OmitXmlDeclaration = True})
+            xwWriter.WriteNode(xrReader, True)
+        End Using
+        Return sbXml.ToString()
     End Function
 #End Region
 

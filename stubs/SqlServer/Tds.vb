@@ -99,7 +99,7 @@ Friend Class TdsType
             Case "real" : Return New TdsType With {.Token = &H6D, .Size = 4}
             Case "date" : Return New TdsType With {.Token = &H28, .Size = 3}
             Case "datetime" : Return New TdsType With {.Token = &H6F, .Size = 8}
-            Case "datetime2", "time" : Return New TdsType With {.Token = If(strType = "time", &H29, &H2A), .Scale = If(rcColumn.Scale > 0 OrElse rcColumn.Precision > 0, rcColumn.Scale, 7)}
+            Case "datetime2", "time", "datetimeoffset" : Return New TdsType With {.Token = If(strType = "time", &H29, If(strType = "datetime2", &H2A, &H2B)), .Scale = If(rcColumn.Scale > 0 OrElse rcColumn.Precision > 0, rcColumn.Scale, 7)}
             Case "char" : Return New TdsType With {.Token = &HAF, .Size = Math.Max(intBytes, 1), .PadTo = intLength}
             Case "varchar" : Return New TdsType With {.Token = &HA7, .Size = intBytes}
             Case "nchar" : Return New TdsType With {.Token = &HEF, .Size = Math.Max(intChars, 1) * 2, .PadTo = intLength}
@@ -151,7 +151,7 @@ Friend Class TdsType
         Select Case Token
             Case &H6A, &H6C : tcOut.B(Size) : tcOut.B(Precision) : tcOut.B(Scale)
             Case &H28
-            Case &H29, &H2A : tcOut.B(Scale)
+            Case &H29, &H2A, &H2B : tcOut.B(Scale)
             Case &HF1 : tcOut.B(0)
             Case &H23, &H63, &H22
                 tcOut.I32(Size)
@@ -258,6 +258,9 @@ Friend Class TdsType
             Case &H28 : Return DateBytes(CDate(objValue))
             Case &H29 : Return TimeBytes(If(TypeOf objValue Is DateTime, CDate(objValue).TimeOfDay, CType(objValue, TimeSpan)))
             Case &H2A : Return TimeBytes(CDate(objValue).TimeOfDay).Concat(DateBytes(CDate(objValue))).ToArray()
+            Case &H2B
+                Dim dtoValue As DateTimeOffset = CType(objValue, DateTimeOffset)
+                Return TimeBytes(dtoValue.UtcDateTime.TimeOfDay).Concat(DateBytes(dtoValue.UtcDateTime)).Concat(BitConverter.GetBytes(CShort(dtoValue.Offset.TotalMinutes))).ToArray()
             Case &H24 : Return If(TypeOf objValue Is Guid, CType(objValue, Guid), New Guid(objValue.ToString())).ToByteArray()
             Case &HA7, &HAF, &H23 : Return TdsConnection.Ansi.GetBytes(CStr(objValue).PadRight(PadTo))
             Case &HE7, &HEF, &H63, &HF1 : Return Encoding.Unicode.GetBytes(CStr(objValue).PadRight(PadTo))
@@ -293,8 +296,12 @@ Friend Class TdsType
                 Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(abValue, 0)).AddTicks(CLng(Math.Round(BitConverter.ToInt32(abValue, 4) / 0.3)) * 10000L)
             Case &H28 : Return New DateTime(LittleEndian(abValue, 0, 3) * TimeSpan.TicksPerDay)
             Case &H29 : Return New TimeSpan(LittleEndian(abValue, 0, abValue.Length) * CLng(10 ^ (7 - Scale)))
-            Case &H2A
-                Return New DateTime(LittleEndian(abValue, abValue.Length - 3, 3) * TimeSpan.TicksPerDay + LittleEndian(abValue, 0, abValue.Length - 3) * CLng(10 ^ (7 - Scale)))
+            Case &H2A, &H2B
+                ' datetimeoffset: the UTC time and date as datetime2, then the offset in minutes.
+                Dim intDate As Integer = abValue.Length - If(BaseToken = &H2A, 3, 5)
+                Dim dtValue As New DateTime(LittleEndian(abValue, intDate, 3) * TimeSpan.TicksPerDay + LittleEndian(abValue, 0, intDate) * CLng(10 ^ (7 - Scale)))
+                If BaseToken = &H2A Then Return dtValue
+                Return New DateTimeOffset(dtValue, TimeSpan.Zero).ToOffset(TimeSpan.FromMinutes(BitConverter.ToInt16(abValue, abValue.Length - 2)))
             Case &H24 : Return New Guid(abValue)
             Case &HA7, &HAF, &H23 : Return TdsConnection.Ansi.GetString(abValue)
             Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(abValue)
